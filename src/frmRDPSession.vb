@@ -690,6 +690,7 @@ Public Class frmRDPSession
 
     Private Sub CreateFileSettingServer(strFileFull As String, bolPutMsg As Boolean)
         Dim w As StreamWriter = Nothing
+        pCreateFolder(GetFolderSetting())
         Try
             w = New StreamWriter(strFileFull,
                                     False,
@@ -1097,9 +1098,6 @@ Public Class frmRDPSession
 
         mbolMDBConnect = False
 
-        ' MDB Check Create ...
-        Call MDBChkTableField()
-
         '------------------------------------------------------
         ' .MDBファイルの存在チェック.exe.あたり check 済の時
         '------------------------------------------------------
@@ -1115,6 +1113,9 @@ Public Class frmRDPSession
             Else
                 bolRet = True
             End If
+
+            ' MDB Check Create ...
+            Call MDBChkTableField()
             '------------------------------------------------------
             ' Jetエンジン  .3.51/4.0 .NET Version
             '------------------------------------------------------
@@ -1182,6 +1183,7 @@ Public Class frmRDPSession
         If pRetVal = que.eRetCode.failed Then Exit Function
 
         ' *------------------------+
+        pCreateFolder(strPathLog)
         aryFiles = System.IO.Directory.GetFiles(strPathLog, "*.txt",
                                          System.IO.SearchOption.TopDirectoryOnly)
 
