@@ -1506,6 +1506,7 @@ Public Class frmRDPSession
         Dim strServerNm As String
         Dim intCount1 As Integer
         Dim intCount9 As Integer
+        Dim intCol As Integer
 
         Dim i As Integer
 
@@ -1653,18 +1654,22 @@ Public Class frmRDPSession
                         objGrid.Item(COL_LATESTCOUNT, intRow).Value = intCount1
                     End If
 
-                    ' Fields are placed by position, so field i goes to grid column i + 2 and
-                    ' field 1 lands in the first hour column. The pivot must therefore give its
-                    ' hour fields in the same order as the header columns.
+                    ' Field i is named by its hour (yyyy/mm/dd-hh) and goes to the hour column that
+                    ' GridIni headed with the same hh. An hour with no rows has no field, and its
+                    ' column stays empty.
                     For i = 1 To dbR.FieldCount - 1
+                        intCol = (From C In objGrid.Columns.Cast(Of DataGridViewColumn)()
+                                  Where C.Index > COL_LATESTCOUNT AndAlso C.HeaderText = Strings.Right(dbR.GetName(i), 2)
+                                  Select C.Index).DefaultIfEmpty(-1).First
+                        If intCol < 0 Then Continue For
                         intCount9 = CInt(pIn2Number(dbR(i)))
                         ' A zero shows as "-". An unreachable server is stored as -99, so an hour
                         ' whose only rows are -99 shows -99, while Max keeps any positive count
                         ' over it.
                         If intCount9 = 0 Then
-                            objGrid.Item(i + 2, intRow).Value = "-"
+                            objGrid.Item(intCol, intRow).Value = "-"
                         Else
-                            objGrid.Item(i + 2, intRow).Value = intCount9
+                            objGrid.Item(intCol, intRow).Value = intCount9
                         End If
                     Next
 
