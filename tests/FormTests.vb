@@ -24,11 +24,13 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub ServerSettings_TemplateWhenMissing_ThenValidLinesOnly()
+    Public Sub ServerSettings_FirstStartWritesTheTemplate_ThenValidLinesOnly()
         Dim f As frmRDPSession = ShowForm()
+        f.cmdCheck.PerformClick()
 
         Assert.Equal({"対象サーバーの設定をしてください."}, Boxes)
         Assert.Contains("#IPADDRESS <TAB> SERVER_NAME", File.ReadAllLines(ExePath("Setting", "iniServer.txt")))
+        Assert.True(f.cmdCheck.Enabled)
 
         WriteServers("10.0.0.2" & vbTab & "srv-b", "#10.0.0.3" & vbTab & "off", "10.0.0.4 no tab",
                      "10.0.0.5" & vbTab & "a" & vbTab & "b", "10.0.0.1" & vbTab & "srv-a")
