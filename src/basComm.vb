@@ -203,10 +203,12 @@ Module basComm
     ''' <param name="dtRet">Left as it was when the text is no such date.</param>
     Public Function pInDateNum2Date(strYMD As String, ByRef dtRet As DateTime) As eRetCode
 
+        Dim dtWork As DateTime
         If DateTime.TryParseExact(strYMD, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture,
-                                  Globalization.DateTimeStyles.None, dtRet) = False Then
+                                  Globalization.DateTimeStyles.None, dtWork) = False Then
             Return eRetCode.failed
         End If
+        dtRet = dtWork
         Return eRetCode.ok
 
     End Function
