@@ -129,12 +129,17 @@ Module basFile
     End Function
 
     ''' <summary>
-    ''' ファイルまたはフォルダを既定のアプリケーションで開く(失敗しても続ける)
+    ''' ファイルまたはフォルダを開く(Windows はエクスプローラーまたはエディター、それ以外は xdg-open.
+    ''' 開けなくてもプログラムは止めない)
     ''' </summary>
     Public Sub pOpenExplorer(strPath As String)
 
         Try
-            Process.Start(strPath)
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                Process.Start(strPath)
+            Else
+                Process.Start(New ProcessStartInfo("xdg-open", """" & strPath & """") With {.UseShellExecute = False})
+            End If
         Catch ex As Exception
         End Try
 
