@@ -4,7 +4,7 @@ Imports Mono.Data.Sqlite
 ''' <summary>
 ''' Each test starts from an exe folder without Setting/, log/, AppSetting/, the batch file or the
 ''' Run value, and closes the form it opened. Every message box is answered with Answer, and its
-''' text is kept in Boxes.
+''' text is kept in Boxes. A recording xdg-open stands first on PATH.
 ''' </summary>
 Public MustInherit Class FormTestBase
     Implements IDisposable
@@ -16,7 +16,15 @@ Public MustInherit Class FormTestBase
     Protected objForm As frmRDPSession
     Private ReadOnly mBoxCloser As New Timer With {.Interval = 100}
 
+    Shared Sub New()
+        Directory.CreateDirectory(ExePath("opener"))
+        File.WriteAllText(ExePath("opener", "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & ExePath("opener", "opened.txt") & """" & vbLf)
+        Process.Start("chmod", "+x """ & ExePath("opener", "xdg-open") & """").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", ExePath("opener") & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
     Protected Sub New()
+        File.Delete(ExePath("opener", "opened.txt"))
         For Each strFolder As String In {"Setting", "log", "AppSetting"}
             If Directory.Exists(ExePath(strFolder)) Then Directory.Delete(ExePath(strFolder), True)
         Next
@@ -62,6 +70,18 @@ Public MustInherit Class FormTestBase
             Threading.Thread.Sleep(10)
         Loop While Now < dtEnd
     End Sub
+
+    ''' <summary>
+    ''' The paths handed to xdg-open, once intCount have come or five seconds have passed.
+    ''' </summary>
+    Protected Shared Function Opened(intCount As Integer) As String()
+        Dim strFile As String = ExePath("opener", "opened.txt")
+        Dim dtEnd As DateTime = Now.AddSeconds(5)
+        While Now < dtEnd AndAlso (File.Exists(strFile) = False OrElse File.ReadAllLines(strFile).Length < intCount)
+            Pump(50)
+        End While
+        Return If(File.Exists(strFile), File.ReadAllLines(strFile), {})
+    End Function
 
     Protected Shared Sub WriteText(strFile As String, ParamArray aryLine() As String)
         Directory.CreateDirectory(Path.GetDirectoryName(strFile))

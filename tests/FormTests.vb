@@ -31,12 +31,24 @@ Public Class FormTests
         Assert.Equal({"対象サーバーの設定をしてください."}, Boxes)
         Assert.Contains("#IPADDRESS <TAB> SERVER_NAME", File.ReadAllLines(ExePath("Setting", "iniServer.txt")))
         Assert.True(f.cmdCheck.Enabled)
+        f.cmdServer.PerformClick()
+        Assert.Equal({ExePath("Setting", "iniServer.txt"), ExePath("Setting", "iniServer.txt")}, Opened(2))
 
         WriteServers("10.0.0.2" & vbTab & "srv-b", "#10.0.0.3" & vbTab & "off", "10.0.0.4 no tab",
                      "10.0.0.5" & vbTab & "a" & vbTab & "b", "10.0.0.1" & vbTab & "srv-a")
         f.GetSettingServerList()
 
         Assert.Equal({"10.0.0.1" & vbTab & "srv-a", "10.0.0.2" & vbTab & "srv-b"}, f.lstServer.Items.Cast(Of String))
+    End Sub
+
+    <Fact>
+    Public Sub LogFolderButton_HandsTheLogFolderToTheOpener()
+        WriteServers()
+        Dim f As frmRDPSession = ShowForm()
+
+        f.cmdOpenFolderLog.PerformClick()
+
+        Assert.Equal({ExePath("log")}, Opened(1))
     End Sub
 
     <Fact>
