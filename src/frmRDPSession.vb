@@ -1024,7 +1024,7 @@ Public Class frmRDPSession
                                                 strFileNm)
 
                     w.WriteLine("")
-                    w.WriteLine("SET FILE_LOG=" & strFileLog)
+                    w.WriteLine("SET FILE_LOG=""" & strFileLog & """")
                     w.WriteLine("")
                     ' The first run keeps only the error stream. A zero-byte file means there was
                     ' no error text, so QUERY runs again and writes its normal output to the same

@@ -73,7 +73,7 @@ Public Class FormTests
         Dim lstQuery As List(Of String) = File.ReadAllLines(strBat).Where(Function(s) s.Contains("QUERY.exe")).ToList()
         Assert.Equal({"QUERY.exe USER /server:10.0.0.1 2> %FILE_LOG% ", "    QUERY.exe USER /server:10.0.0.1 > %FILE_LOG% ",
                       "QUERY.exe USER /server:10.0.0.2 2> %FILE_LOG% ", "    QUERY.exe USER /server:10.0.0.2 > %FILE_LOG% "}, lstQuery)
-        Assert.Contains("SET FILE_LOG=" & ExePath("log", "%FILE_YMDHMS%-IP.10_0_0_2.txt"), File.ReadAllLines(strBat))
+        Assert.Contains("SET FILE_LOG=""" & ExePath("log", "%FILE_YMDHMS%-IP.10_0_0_2.txt") & """", File.ReadAllLines(strBat))
         Assert.True(f.cmdCheck.Enabled)
     End Sub
 
