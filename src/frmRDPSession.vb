@@ -929,6 +929,7 @@ Public Class frmRDPSession
 
         Application.DoEvents()
         mbolGridEventsIni = False
+        grp.Dispose()
     End Sub
 
     Private Function CreateQueyBat() As que.eRetCode
