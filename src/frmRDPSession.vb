@@ -570,7 +570,6 @@ Public Class frmRDPSession
         Dim strFileFull As String = ""
         Dim strBuffer As String
         Dim cellNo As Integer = 0
-        Dim cellNum As Double = 0
 
         Dim strCellName As String
         Dim strCellVal As String = ""
@@ -737,7 +736,6 @@ Public Class frmRDPSession
 
         Dim strIniFile As String = GetFileSettingServer()
         Dim strBuffer As String
-        Dim strErr As String = ""
         Dim strServerValue As String() = Nothing
         '-----------------------------------------------------------
         lstServer.Items.Clear()
@@ -805,10 +803,6 @@ Public Class frmRDPSession
         Dim strBuff As String = ""
         Dim grp As Graphics = Me.CreateGraphics()
         Dim BaseFontHeight As Integer = 10
-        Dim dgvcsBase As DataGridViewCellStyle = Nothing
-
-        Dim colShift As Integer = 0
-        Dim colIdx As Integer = 0
 
         Dim intRetHour As Integer = 0
 
@@ -939,7 +933,6 @@ Public Class frmRDPSession
         Dim strPath As String = GetFolderLog()
         Dim strFileNm As String = ""
         Dim strFileBat As String = ""
-        Dim strFileCSV As String = ""
         Dim strFileLog As String = ""
         Dim strIniFile As String = GetFileSettingServer()
         Dim strErr As String = ""
@@ -1501,7 +1494,6 @@ Public Class frmRDPSession
         Dim dblMinus As Double = -11
         Dim strStripTimeST As String
         Dim strStripTimeED As String
-        Dim strDataName As String
 
         Dim strIp As String
         Dim strServerNm As String
@@ -1530,7 +1522,6 @@ Public Class frmRDPSession
 
         strStripTimeED = stripTimeST.ToString(mFORMAT_YMDHMS)
 
-        strDataName = ""
         strIp = ""
         strServerNm = ""
         intCount1 = 0
@@ -1714,16 +1705,10 @@ Public Class frmRDPSession
         Dim intMonth As Integer = 12
 
 
-        Dim lngDeleteYMD_Start As Long = CLng(pIn2Number(pIn2String(Now, False, "yyyyMMDD", False)))
-        Dim lngDeleteYMD_End As Long = CLng(pIn2Number(pIn2String(Now, False, "yyyyMMDD", False)))
-
         Dim strSQL As String = ""
 
         Dim objCmd As New OleDb.OleDbCommand
 
-        Dim intDayCount As Integer = 0
-
-        Dim strYmdStart As String = ""
         Dim strYmdEnd As String = ""
 
         ' 最低6ケ月は保持する.
@@ -1774,10 +1759,6 @@ Public Class frmRDPSession
 
         MDBCompress = que.eRetCode.failed
 
-        Dim lngDeleteYMD_Start As Long = CLng(pIn2Number(pIn2String(Now, False, "yyyyMMDD", False)))
-        Dim lngDeleteYMD_End As Long = CLng(pIn2Number(pIn2String(Now, False, "yyyyMMDD", False)))
-
-        Dim strPath As String = pGetPath2Exe()
         Dim strPath2SoftMaster As String = GetFolderSetting()
         Dim strFile As String = pAdd_PathFileNet(strPath2SoftMaster,
                                                 mFILE_MDB)
@@ -1785,7 +1766,6 @@ Public Class frmRDPSession
         ' of a Jet file. Below that size the daily stamp is still written, so the size is checked
         ' once per day.
         Dim finfMDB As basFile.pinfFile = pGetFileInfo(strFile, False, True)
-        Dim dblGByte As Double = 0
 
 
         '----+----+----+----+----+----+----+----+
@@ -1993,12 +1973,7 @@ Public Class frmRDPSession
                                                 strFileNm)
 
         Dim strBuff As String = ""
-        Dim strBuffLine As String = ""
-        Dim intToJoinEQ As Integer = -1
-        Dim iHit As Integer = 0
         Dim iHit2 As Integer = 0
-
-        Const SEP3 As String = ":"
 
         If bolGet = True Then
             ' rYMD starts as today. If the file is missing, it is created with today's stamp and
@@ -2076,14 +2051,11 @@ Public Class frmRDPSession
         Dim strOleValue As String = ""
         Dim strOleValueName As String = ""
 
-        Dim intTableFind As Integer = 0
-
         ' データベース部品
         Dim strPathSaveData As String = GetFolderSetting()
 
         Dim objDBADO As ADODB.Connection = New ADODB.Connection
         Dim objCat As ADOX.Catalog = New ADOX.Catalog
-        Dim objTbl As ADOX.Table = New ADOX.Table
 
 
         strOleValueName = pAdd_PathFileNet(strPathSaveData,
@@ -2122,27 +2094,21 @@ Public Class frmRDPSession
 
         MDBAddTMP_SERVER = que.eRetCode.failed
 
-        Dim objRSet As ADODB.Recordset = Nothing
         Dim objTable As ADOX.Table = Nothing
-        Dim objColumn As ADOX.Column = Nothing
         Dim objKey As ADOX.Key = Nothing
         Dim bolTrue As Boolean = False
-        Dim bolFinds As Boolean = False
         Dim strErr As String = ""
-        Dim udtTblRef() As minfTableColumns = Nothing
 
         Dim i As Integer = 0
         Dim strColumnName As String = ""
 
         ' TABLE CHECK.
         Try
-            objTable = New ADOX.Table
             ' Looking up a missing table throws, and that is the existence test. Any other error
             ' here also leads to a create attempt.
             objTable = objCat.Tables("TMP_SERVER")
 
             bolTrue = True
-            bolFinds = True
         Catch ex As Exception
             bolTrue = False
         Finally
@@ -2183,7 +2149,6 @@ Public Class frmRDPSession
 
 
             objCat.Tables.Append(objTable)
-            bolFinds = True
 
 
         Catch ex As Exception
@@ -2201,25 +2166,16 @@ Public Class frmRDPSession
 
         MDBAddT_RDP_SERVER_STAT = que.eRetCode.failed
 
-        Dim objRSet As ADODB.Recordset = Nothing
         Dim objTable As ADOX.Table = Nothing
-        Dim objColumn As ADOX.Column = Nothing
         Dim objKey As ADOX.Key = Nothing
         Dim bolTrue As Boolean = False
-        Dim bolFinds As Boolean = False
         Dim strErr As String = ""
-        Dim udtTblRef() As minfTableColumns = Nothing
-
-        Dim i As Integer = 0
-        Dim strColumnName As String = ""
 
         ' TABLE CHECK.
         Try
-            objTable = New ADOX.Table
             objTable = objCat.Tables("T_RDP_SERVER_STAT")
 
             bolTrue = True
-            bolFinds = True
         Catch ex As Exception
             bolTrue = False
         Finally
@@ -2255,7 +2211,6 @@ Public Class frmRDPSession
 
 
             objCat.Tables.Append(objTable)
-            bolFinds = True
 
 
         Catch ex As Exception

@@ -205,9 +205,6 @@ Namespace ADODB
 
     End Class
 
-    Public Class Recordset
-    End Class
-
 End Namespace
 
 Namespace ADOX
