@@ -1634,10 +1634,8 @@ Public Class frmRDPSession
                     intRow = objGrid.RowCount - 1
 
 
-                    objGrid.Item(0, intRow).Value = strIp
-                    ' i still holds the index matched by the search loop above. The loop below
-                    ' reuses i as its field counter, so this read must stay before it.
-                    objGrid.Item(1, intRow).Value = minfIp(i).strServerNm
+                    objGrid.Item(COL_IP, intRow).Value = strIp
+                    objGrid.Item(COL_SERVER, intRow).Value = strServerNm
 
                     ' A zero in the newest row and no row at all both show "-".
                     If intCount1 = 0 Then
@@ -1721,7 +1719,7 @@ Public Class frmRDPSession
         If pRetVal = que.eRetCode.failed Then Exit Function
 
         'DateAddの月は、-12ケ月で (-1)にして考える.
-        strYmdEnd = CStr(CDate(DateAdd(DateInterval.Month, -1 * 12, Now()).ToString("yyyy/MM") & "/01"))
+        strYmdEnd = CStr(CDate(DateAdd(DateInterval.Month, -1 * intMonth, Now()).ToString("yyyy/MM") & "/01"))
         putLog(lstLog, "MDBデータ削除 : " & strYmdEnd & " より以前")
 
         Try
@@ -1772,7 +1770,7 @@ Public Class frmRDPSession
         ' Size    :  1,610,612,736 △
         ' LimitSize  : 1.5GB オーバー?
         If finfMDB.Size < 1.5 * 1024 * 1024 * 1024 Then
-            Call GetSaveYMD(False, 0, mFILE_YMD_COMPRESS_MDB)
+            Call GetSaveYMD(mFILE_SAVE, 0, mFILE_YMD_COMPRESS_MDB)
             Return que.eRetCode.ok
         Else
             ' The size is shown in MB, so 1,610,612,736 bytes divided by 1,048,576 gives
@@ -1787,7 +1785,7 @@ Public Class frmRDPSession
             ' mMDBConn before they return. On failure the stamp is not written, so compaction is
             ' retried at the next check.
             pCompactDatabase40(strFile)
-            Call GetSaveYMD(False, 0, mFILE_YMD_COMPRESS_MDB)
+            Call GetSaveYMD(mFILE_SAVE, 0, mFILE_YMD_COMPRESS_MDB)
             MDBCompress = que.eRetCode.ok
 
         Catch ex As Exception
@@ -1857,7 +1855,7 @@ Public Class frmRDPSession
         Application.DoEvents()
         ' lngDeleteYMDSave is passed ByRef and reused for each of the three stamps. It is compared
         ' with today as a number.
-        Call GetSaveYMD(True, lngDeleteYMDSave, mFILE_YMD_DEL_FILE_LOG)
+        Call GetSaveYMD(mFILE_GET, lngDeleteYMDSave, mFILE_YMD_DEL_FILE_LOG)
         If lngDeleteYMDSave = lngDeleteYMD Then
             '削除済み.
         Else
@@ -1869,7 +1867,7 @@ Public Class frmRDPSession
         lblMessageStatus.Visible = True
         Application.DoEvents()
 
-        Call GetSaveYMD(True, lngDeleteYMDSave, mFILE_YMD_DEL_MDB_DATA)
+        Call GetSaveYMD(mFILE_GET, lngDeleteYMDSave, mFILE_YMD_DEL_MDB_DATA)
         If lngDeleteYMDSave = lngDeleteYMD Then
             '削除済み.
         Else
@@ -1880,7 +1878,7 @@ Public Class frmRDPSession
         lblMessageStatus.Text = " MDB Compress 中です..."
         lblMessageStatus.Visible = True
         Application.DoEvents()
-        Call GetSaveYMD(True, lngDeleteYMDSave, mFILE_YMD_COMPRESS_MDB)
+        Call GetSaveYMD(mFILE_GET, lngDeleteYMDSave, mFILE_YMD_COMPRESS_MDB)
         If lngDeleteYMDSave = lngDeleteYMD Then
             '削除済み.
         Else
@@ -1942,7 +1940,7 @@ Public Class frmRDPSession
                 Next
             End If
 
-            Call GetSaveYMD(False, 0, mFILE_YMD_DEL_FILE_LOG)
+            Call GetSaveYMD(mFILE_SAVE, 0, mFILE_YMD_DEL_FILE_LOG)
 
         Catch ex As Exception
             putLog(lstErr, "DelFileLogFolder.でエラーがありました.")
@@ -1983,7 +1981,7 @@ Public Class frmRDPSession
 
             pRetVal = pChk_File(strFileDelYmd)
             If pRetVal = que.eRetCode.failed Then
-                Call GetSaveYMD(False, 0, strFileNm)
+                Call GetSaveYMD(mFILE_SAVE, 0, strFileNm)
                 Exit Sub
             End If
 
@@ -1994,7 +1992,7 @@ Public Class frmRDPSession
                     strBuff = r.ReadLine()
                     If strBuff = "" Then Continue Do
 
-                    iHit2 = InStr(strBuff, "#")
+                    iHit2 = InStr(strBuff, SEPARATOR)
                     If iHit2 > 0 Then
                         '未処理もも.
                     Else
