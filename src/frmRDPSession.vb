@@ -231,12 +231,12 @@ Public Class frmRDPSession
 
         Else
             If Me.Width < mMIN_WIDTH Then
-                Me.Width = CInt(mMIN_WIDTH)
+                Me.Width = mMIN_WIDTH
                 lblMessageStatus.Text = "これ以上小さくできません."
                 lblMessageStatus.Visible = True
             End If
             If Me.Height < mMIN_HEIGHT Then
-                Me.Height = CInt(mMIN_HEIGHT)
+                Me.Height = mMIN_HEIGHT
                 lblMessageStatus.Text = "これ以上小さくできません."
                 lblMessageStatus.Visible = True
             End If
@@ -249,13 +249,13 @@ Public Class frmRDPSession
         '----+----+----+----+----+----+----+----+
         ' ここから リサイズ描画処理.
         '          *----+----+----+----+----++ +
-        cmdClose.Left = CInt(infWH.w - cmdClose.Width - 5)
+        cmdClose.Left = infWH.w - cmdClose.Width - 5
         ' Buttons are laid out right to left from the close button with 5 px gaps.
-        cmdCreateBat.Left = CInt(cmdClose.Left - 5 - cmdCreateBat.Width)
-        chkStartUp.Left = CInt(cmdCreateBat.Left - 5 - chkStartUp.Width)
-        chkAutoRun.Left = CInt(chkStartUp.Left - 5 - chkAutoRun.Width)
+        cmdCreateBat.Left = cmdClose.Left - 5 - cmdCreateBat.Width
+        chkStartUp.Left = cmdCreateBat.Left - 5 - chkStartUp.Width
+        chkAutoRun.Left = chkStartUp.Left - 5 - chkAutoRun.Width
 
-        objGrid.Width = CInt(infWH.w - (objGrid.Left * 2))
+        objGrid.Width = infWH.w - (objGrid.Left * 2)
         ' The grid fills the space down to the log lists, which sit 5 px below it and above the
         ' status strip.
         objGrid.Height = infWH.h - objGrid.Top - objStatus.Height - 15 - lstLog.Height
@@ -421,12 +421,10 @@ Public Class frmRDPSession
             strMsg = "自動起動を解除します."
             strMsg = strMsg & ControlChars.NewLine _
                             & "よろしいですか?"
-            ' DialogResult and MsgBoxResult share numeric values (No is 7 in both), so the cast
-            ' keeps the meaning.
-            Select Case CType(MessageBox.Show(Me, strMsg, "確認",
+            Select Case MessageBox.Show(Me, strMsg, "確認",
                                         MessageBoxButtons.YesNo,
-                                        MessageBoxIcon.Question), MsgBoxResult)
-                Case MsgBoxResult.No
+                                        MessageBoxIcon.Question)
+                Case DialogResult.No
                     ' Re-checking raises this handler again, but mbolEvents is set, so it only
                     ' recolors.
                     chkStartUp.Checked = True
@@ -846,13 +844,13 @@ Public Class frmRDPSession
 
         objGrid.ColumnHeadersDefaultCellStyle.Font =
             New System.Drawing.Font(lblTimeNext.Font.FontFamily,
-                                    CSng(BaseFontHeight),
+                                    BaseFontHeight,
                                     FontStyle.Regular)
 
         ' ロウ Font & 高さ  
         objGrid.DefaultCellStyle.Font =
             New System.Drawing.Font(lblTimeNext.Font.FontFamily,
-                                    CSng(BaseFontHeight),
+                                    BaseFontHeight,
                                     FontStyle.Regular)
 
         '列を追加する."
@@ -869,7 +867,7 @@ Public Class frmRDPSession
             ' ------------------------------+
             intRetHour = Hour(
                             DateAdd(DateInterval.Hour,
-                                    CInt(12 - i - 1) * -1,
+                                    (12 - i - 1) * -1,
                                     Now()))
             objGrid.Columns.Add("COL_" & CStr(2 + i),
                                 intRetHour.ToString("00"))
@@ -1933,7 +1931,7 @@ Public Class frmRDPSession
                     ' The compare is numeric on yyyyMM, where the year is the leading digits. A
                     ' December folder of one year is therefore below a January folder of the next.
                     If lngCheck < lngDeleteYMD Then
-                        Call pFolderDelete(CStr(aryDirs(i)))
+                        Call pFolderDelete(aryDirs(i))
 
                     End If
 
