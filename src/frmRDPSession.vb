@@ -1488,8 +1488,6 @@ Public Class frmRDPSession
         Dim strErr As String = ""
         Dim intRow As Integer = -1
         Dim bolIpfind As Boolean = False
-        Dim intAddDay = 7
-        Dim dblMinus As Double = -11
         Dim strStripTimeST As String
         Dim strStripTimeED As String
 
@@ -1507,11 +1505,11 @@ Public Class frmRDPSession
 
         '----+----+----+----+----+----+----+----+
         Dim stripTimeST As DateTime = Now()
-        ' The cast turns 7 into DateInterval.Hour, so the start is the top of the current hour
-        ' minus 11 hours. At 14:25 the range runs from 03:00:00 to 14:25, which gives twelve
-        ' hourly buckets and matches the twelve hour columns built by GridIni.
-        stripTimeST = DateAdd(CType(intAddDay, DateInterval),
-                              dblMinus,
+        ' The start is the top of the current hour minus 11 hours. At 14:25 the range runs from
+        ' 03:00:00 to 14:25, which gives twelve hourly buckets and matches the twelve hour columns
+        ' built by GridIni.
+        stripTimeST = DateAdd(DateInterval.Hour,
+                              -11,
                               CDate(stripTimeST.ToString(mFORMAT_YMDH) & ":00:00"))
 
         strStripTimeST = stripTimeST.ToString(mFORMAT_YMDHMS)
