@@ -1146,16 +1146,16 @@ Public Class frmRDPSession
         Dim strFOlderThisMonth As String = GetFolderLogBackUp()
         Dim aryFiles() As String = Nothing
         Dim aryFileLog() As String = Nothing
-        Dim aryFileIP() As String = Nothing
+        Dim aryFileDateTime() As String = Nothing
         Dim strFileNm As String = ""
         Dim strFileFull As String = ""
         Dim strFileFullNext As String = ""
-        Dim strNow As DateTime = Now()
-        Dim strCheckDay As DateTime = Now()
+        Dim dtNow As DateTime = Now()
+        Dim dtCheckDay As DateTime = Now()
 
         Dim strIp As String = ""
         Dim strDateTime As String = ""
-        Dim intFileCountCSV As Integer = 0
+        Dim intFileCountAdd As Integer = 0
         Dim intFileImportCount As Integer = 0
         Dim w As StreamWriter = Nothing
         Dim r As StreamReader = Nothing
@@ -1169,7 +1169,7 @@ Public Class frmRDPSession
         Dim objCmd As New OleDb.OleDbCommand
         Dim dbR As OleDb.OleDbDataReader = Nothing
         Dim strSQL As String = ""
-        Dim bolFind As Boolean = False
+        Dim bolInsert As Boolean = False
 
         pRetVal = MDBConnect()
         If pRetVal = que.eRetCode.failed Then Exit Function
@@ -1186,7 +1186,7 @@ Public Class frmRDPSession
             ' The backup subfolder is named with the yyyyMM of the time this import runs, not the
             ' date in the file name. DelFileLogFolder ages folders by this name.
             strFOlderThisMonth = pAdd_PathFileNet(strPathLogBackUp,
-                                                    strNow.ToString("yyyyMM"))
+                                                    dtNow.ToString("yyyyMM"))
             pCreateFolder(strFOlderThisMonth)
 
             putLog(lstLog, "取込ファイル数 : " & aryFiles.Count.ToString(mFORMAT_NUM0))
@@ -1196,7 +1196,7 @@ Public Class frmRDPSession
 
                     bolData = False
                     bolFindAdd = False
-                    bolFind = False
+                    bolInsert = False
                     iHit = 0
 
                     ' Each file is first opened for append and closed without writing, which
@@ -1218,14 +1218,14 @@ Public Class frmRDPSession
                     If aryFileLog.Length = 2 Then
                         bolData = True
 
-                        aryFileIP = aryFileLog(0).Split(New Char() {"_"c})
-                        pInDateNum2Date(aryFileIP(0), strCheckDay)
+                        aryFileDateTime = aryFileLog(0).Split(New Char() {"_"c})
+                        pInDateNum2Date(aryFileDateTime(0), dtCheckDay)
 
                         ' The HHmmss part becomes HH:mm:ss, so 094632 gives 09:46:32. The date
                         ' part comes from the yyyyMMdd field.
-                        strDateTime = Mid(aryFileIP(1), 1, 2) _
-                        & ":" & Mid(aryFileIP(1), 3, 2) _
-                        & ":" & Mid(aryFileIP(1), 5, 2)
+                        strDateTime = Mid(aryFileDateTime(1), 1, 2) _
+                        & ":" & Mid(aryFileDateTime(1), 3, 2) _
+                        & ":" & Mid(aryFileDateTime(1), 5, 2)
 
                         ' The address is rebuilt by removing "ip." and ".txt" and turning the
                         ' underscores back into dots. The name was lower-cased first, so the "IP."
@@ -1233,8 +1233,8 @@ Public Class frmRDPSession
                         strIp = aryFileLog(1).ToLower.Replace("ip.", "")
                         strIp = strIp.Replace(".txt", "") _
                                     .Replace("_", ".")
-                        strCheckDay = CDate(strCheckDay.ToString("yyyy/MM/dd") _
-                                            & " " & strDateTime)
+                        dtCheckDay = CDate(dtCheckDay.ToString("yyyy/MM/dd") _
+                                           & " " & strDateTime)
 
                     End If
 
@@ -1308,7 +1308,7 @@ Public Class frmRDPSession
                         strSQL = strSQL & " FROM T_RDP_SERVER AS t"
 
                         strSQL = strSQL & " WHERE    t.調査日   =#" _
-                                        & pIn2String(strCheckDay, False, mFORMAT_YMDHMS, False) & "#"
+                                        & pIn2String(dtCheckDay, False, mFORMAT_YMDHMS, False) & "#"
                         strSQL = strSQL & " AND      t.IPADDRESS = ?"
 
                         objCmd.CommandText = strSQL
@@ -1317,18 +1317,17 @@ Public Class frmRDPSession
 
                         dbR = objCmd.ExecuteReader()
                         If dbR.HasRows = False Then
-                            ' bolFind is True when no row exists, which means an insert is needed.
-                            bolFind = True
+                            bolInsert = True
                         Else
                             dbR.Read()
-                            bolFind = False
+                            bolInsert = False
                         End If
                         dbR.Close()
                         '-----------------------------------
                         ' カウントをロジカルに考慮する.
                         ' Insert の場合を考慮(1件目処理にて、あるはずだから ...)
                         '-----------------------------------
-                        If bolFind = False Then
+                        If bolInsert = False Then
                             ' A row already exists for this time and address, so the file was
                             ' imported before. Any file of the same name in the month backup
                             ' folder is deleted ahead of the move below.
@@ -1353,7 +1352,7 @@ Public Class frmRDPSession
                             strSQL = strSQL & " ) Values ("
 
                             strSQL = strSQL & "  ?"
-                            strSQL = strSQL & " ,#" & pIn2String(strCheckDay, False,
+                            strSQL = strSQL & " ,#" & pIn2String(dtCheckDay, False,
                                                                  mFORMAT_YMDHMS, False) & "#"
                             strSQL = strSQL & " , " & iHit.ToString
                             strSQL = strSQL & " ,?"
@@ -1371,7 +1370,7 @@ Public Class frmRDPSession
 
                             ' Only inserted rows are counted. Files that were already imported are
                             ' moved but not counted.
-                            intFileCountCSV += 1
+                            intFileCountAdd += 1
                         End If
 
                         '-----------------------------------
@@ -1387,7 +1386,7 @@ Public Class frmRDPSession
                             strSQL = strSQL & " FROM T_RDP_SERVER_STAT AS t"
 
                             strSQL = strSQL & " WHERE    t.停止日   =#" _
-                                            & pIn2String(strCheckDay, False, mFORMAT_YMDHMS, False) & "#"
+                                            & pIn2String(dtCheckDay, False, mFORMAT_YMDHMS, False) & "#"
                             strSQL = strSQL & " AND      t.IPADDRESS = ?"
 
                             objCmd.CommandText = strSQL
@@ -1400,16 +1399,16 @@ Public Class frmRDPSession
                             '-----------------------------------
                             dbR = objCmd.ExecuteReader()
                             If dbR.HasRows = False Then
-                                bolFind = True
+                                bolInsert = True
                             Else
                                 dbR.Read()
-                                bolFind = False
+                                bolInsert = False
                             End If
                             dbR.Close()
 
                             ' At most one stop row is kept per address and time, which matches the
                             ' primary key of T_RDP_SERVER_STAT.
-                            If bolFind = False Then
+                            If bolInsert = False Then
 
                             Else
 
@@ -1422,7 +1421,7 @@ Public Class frmRDPSession
                                 strSQL = strSQL & " ) Values ("
 
                                 strSQL = strSQL & "  ?"
-                                strSQL = strSQL & " ,#" & pIn2String(strCheckDay, False,
+                                strSQL = strSQL & " ,#" & pIn2String(dtCheckDay, False,
                                                                      mFORMAT_YMDHMS, False) & "#"
                                 strSQL = strSQL & " ,?"
 
@@ -1461,7 +1460,7 @@ Public Class frmRDPSession
             Finally
                 objCmd.Dispose()
             End Try
-            putLog(lstLog, "    追加数     : " & intFileCountCSV.ToString(mFORMAT_NUM0))
+            putLog(lstLog, "    追加数     : " & intFileCountAdd.ToString(mFORMAT_NUM0))
         End If
 
         ' The connection is closed after every import, so the database file is not held open
