@@ -1492,8 +1492,8 @@ Public Class frmRDPSession
 
         Dim strIp As String
         Dim strServerNm As String
-        Dim intCount1 As Integer
-        Dim intCount9 As Integer
+        Dim intCountLatest As Integer
+        Dim intCountHour As Integer
         Dim intCol As Integer
 
         Dim i As Integer
@@ -1519,8 +1519,8 @@ Public Class frmRDPSession
 
         strIp = ""
         strServerNm = ""
-        intCount1 = 0
-        intCount9 = 0
+        intCountLatest = 0
+        intCountHour = 0
         i = 0
         '----+----+----+----+----+----+----+----+----+----+----+----+----+
         ' 初期処理.（念の為.)
@@ -1581,8 +1581,8 @@ Public Class frmRDPSession
                 Do While dbR.Read = True
 
                     bolIpfind = False
-                    intCount1 = 0
-                    intCount9 = 0
+                    intCountLatest = 0
+                    intCountHour = 0
                     strIp = pIn2String(dbR("IPADDRESS"), False, "", False)
                     For i = 0 To mintminfIp
                         If strIp <> minfIp(i).strIP Then Continue For
@@ -1618,7 +1618,7 @@ Public Class frmRDPSession
                     Else
 
                         dbLastWorkR.Read()
-                        intCount1 = CInt(pIn2Number(dbLastWorkR("セッション数")))
+                        intCountLatest = CInt(pIn2Number(dbLastWorkR("セッション数")))
 
                     End If
                     dbLastWorkR.Close()
@@ -1633,10 +1633,10 @@ Public Class frmRDPSession
                     objGrid.Item(COL_SERVER, intRow).Value = strServerNm
 
                     ' A zero in the newest row and no row at all both show "-".
-                    If intCount1 = 0 Then
+                    If intCountLatest = 0 Then
                         objGrid.Item(COL_LATESTCOUNT, intRow).Value = "-"
                     Else
-                        objGrid.Item(COL_LATESTCOUNT, intRow).Value = intCount1
+                        objGrid.Item(COL_LATESTCOUNT, intRow).Value = intCountLatest
                     End If
 
                     ' Field i is named by its hour (yyyy/mm/dd-hh) and goes to the hour column that
@@ -1647,14 +1647,14 @@ Public Class frmRDPSession
                                   Where C.Index > COL_LATESTCOUNT AndAlso C.HeaderText = Strings.Right(dbR.GetName(i), 2)
                                   Select C.Index).DefaultIfEmpty(-1).First
                         If intCol < 0 Then Continue For
-                        intCount9 = CInt(pIn2Number(dbR(i)))
+                        intCountHour = CInt(pIn2Number(dbR(i)))
                         ' A zero shows as "-". An unreachable server is stored as -99, so an hour
                         ' whose only rows are -99 shows -99, while Max keeps any positive count
                         ' over it.
-                        If intCount9 = 0 Then
+                        If intCountHour = 0 Then
                             objGrid.Item(intCol, intRow).Value = "-"
                         Else
-                            objGrid.Item(intCol, intRow).Value = intCount9
+                            objGrid.Item(intCol, intRow).Value = intCountHour
                         End If
                     Next
 
