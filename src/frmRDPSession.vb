@@ -1,7 +1,6 @@
 Option Explicit On
 Option Strict On
 Imports System.IO
-Imports que = altaNix.basComm
 
 Public Class frmRDPSession
     ''' <summary>
@@ -111,10 +110,10 @@ Public Class frmRDPSession
         '-----------------------------------------------------------
         '                                    Form Size   Pos Scroll Value Grid
 
-        pGetSaveFormSetting(que.eGetSave.eSave, Me, False, False, True, False, False, False, False)
+        pGetSaveFormSetting(basComm.eGetSave.eSave, Me, False, False, True, False, False, False, False)
 
         '-----------------------------------------------------------
-        GetSaveFormControlSetting(que.eGetSave.eSave)
+        GetSaveFormControlSetting(basComm.eGetSave.eSave)
         '-----------------------------------------------------------
 
         If mbolMDBConnect = False Then Exit Sub
@@ -137,7 +136,7 @@ Public Class frmRDPSession
         ' フォーム情報ファイルがあれば取得する.
         '-----------------------------------------------------------
         '                                         Form Size   Pos Scroll Value Grid
-        pGetSaveFormSetting(que.eGetSave.eGet, Me, True, False, True, False, False, False, False)
+        pGetSaveFormSetting(basComm.eGetSave.eGet, Me, True, False, True, False, False, False, False)
         '-----------------------------------------------------------
         SetComboBox()
 
@@ -149,13 +148,13 @@ Public Class frmRDPSession
         lblTimePrev.Text = ""
         lblTimeNow.Text = Now.ToString(mFORMAT_HMS)
 
-        GetSaveFormControlSetting(que.eGetSave.eGet)
+        GetSaveFormControlSetting(basComm.eGetSave.eGet)
 
         lstServer.Visible = False
         '-----------------------------------------------------------
         ' StartUp に登録されているか? を確認する.
         '-------------------------------------------------------
-        If pChkRegKey2AutoStart() = que.eRetCode.failed Then Exit Sub
+        If pChkRegKey2AutoStart() = basComm.eRetCode.failed Then Exit Sub
         ' When the app is registered for startup, both boxes are checked and the saved AutoRun is
         ' overridden. The handler of chkStartUp skips its registry work because mbolShown is still
         ' False.
@@ -357,7 +356,7 @@ Public Class frmRDPSession
         ' 設定ファイルの有無.
         '-----------------------------------------------------------
         pRetVal = pChk_File(strIniFile)
-        If pRetVal = que.eRetCode.failed Then
+        If pRetVal = basComm.eRetCode.failed Then
             strErr = "対象サーバーが設定されていないようです."
             strErr &= ControlChars.NewLine & "設定をしてください."
             MessageBox.Show(Me, strErr, "確認",
@@ -404,7 +403,7 @@ Public Class frmRDPSession
 
         If chkStartUp.Checked = True Then
             pRetVal = pREGSet2AutoRun()
-            If pRetVal = que.eRetCode.ok Then
+            If pRetVal = basComm.eRetCode.ok Then
                 strMsg = "自動実行に登録しました."
                 MessageBox.Show(Me, strMsg, "確認",
                     MessageBoxButtons.OK,
@@ -433,7 +432,7 @@ Public Class frmRDPSession
 
                     pRetVal = pREGSet2AutoRun()
                     pRetVal = pREGDel2AutoRun()
-                    If pRetVal = que.eRetCode.ok Then
+                    If pRetVal = basComm.eRetCode.ok Then
                         chkStartUp.Checked = False
                     Else
                         chkStartUp.Checked = True
@@ -559,7 +558,7 @@ Public Class frmRDPSession
     ''' Saves or restores four control values in "&lt;exe name&gt;_&lt;form name&gt;.ini" as
     ''' "KEY:value" lines in Shift-JIS.
     ''' </summary>
-    Private Sub GetSaveFormControlSetting(bolGet As que.eGetSave)
+    Private Sub GetSaveFormControlSetting(bolGet As basComm.eGetSave)
         '-----------------------------------------------------------
         ' フォームのコントロールの設定.
         '-----------------------------------------------------------
@@ -582,7 +581,7 @@ Public Class frmRDPSession
                                     pGetApp2RouteExecuteName() _
                                     & "_" & Me.Name _
                                     & ".ini")
-        If bolGet = que.eGetSave.eGet Then
+        If bolGet = basComm.eGetSave.eGet Then
             '----+----+----+----+----+
             ' フォーム情報ファイルがあれば取得する.
             '----+----+----+----+----+
@@ -746,7 +745,7 @@ Public Class frmRDPSession
         ' 設定ファイルの有無.
         '-----------------------------------------------------------
         pRetVal = pChk_File(strIniFile)
-        If pRetVal = que.eRetCode.failed Then
+        If pRetVal = basComm.eRetCode.failed Then
             ' When the file is missing, a template is created and the user is prompted. The list
             ' stays empty, so CreateQueyBat then reports that no servers are set.
             Call CreateFileSettingServer(strIniFile, True)
@@ -924,9 +923,9 @@ Public Class frmRDPSession
         grp.Dispose()
     End Sub
 
-    Private Function CreateQueyBat() As que.eRetCode
+    Private Function CreateQueyBat() As basComm.eRetCode
 
-        CreateQueyBat = que.eRetCode.failed
+        CreateQueyBat = basComm.eRetCode.failed
 
         Dim strPath As String = GetFolderLog()
         Dim strFileNm As String = ""
@@ -1067,9 +1066,9 @@ Public Class frmRDPSession
     ''' when it is not there yet. Each caller closes the connection when done, and mbolMDBConnect
     ''' tells FormClosing whether it still needs closing.
     ''' </summary>
-    Private Function MDBConnect() As que.eRetCode
+    Private Function MDBConnect() As basComm.eRetCode
 
-        MDBConnect = que.eRetCode.failed
+        MDBConnect = basComm.eRetCode.failed
 
         Dim strPath As String = pGetPath2Exe()
         Dim strPath2SoftMaster As String = pAdd_PathFileNet(strPath,
@@ -1095,10 +1094,10 @@ Public Class frmRDPSession
         '------------------------------------------------------
         Try
             pRetVal = pChk_File(strFileMdb)
-            If pRetVal = que.eRetCode.failed Then
+            If pRetVal = basComm.eRetCode.failed Then
                 pFileCopy(strFileMdbOrig, strFileMdb, True)
                 pRetVal = pChk_File(strFileMdb)
-                If pRetVal = que.eRetCode.failed Then
+                If pRetVal = basComm.eRetCode.failed Then
                     Exit Function
                 End If
                 bolRet = True
@@ -1116,7 +1115,7 @@ Public Class frmRDPSession
             End If
             '------------------------------------------------------
             pRetVal = pOLEDBConnectDB(strFileMdb, mMDBConn, "", "", False)
-            If pRetVal = que.eRetCode.failed Then
+            If pRetVal = basComm.eRetCode.failed Then
                 '---------------------------------------------------------+
                 strErr = "データベースに接続できませんでした."
                 strErr &= vbCrLf & "管理者に連絡してください."
@@ -1127,7 +1126,7 @@ Public Class frmRDPSession
             mbolMDBConnect = True
             '-----------------------------------
             '-----------------------------------
-            MDBConnect = que.eRetCode.ok
+            MDBConnect = basComm.eRetCode.ok
             '-----------------------------------
         Catch ex As Exception
             Exit Function
@@ -1137,9 +1136,9 @@ Public Class frmRDPSession
 
 #End Region
 
-    Private Function MDBCheckLog() As que.eRetCode
+    Private Function MDBCheckLog() As basComm.eRetCode
 
-        MDBCheckLog = que.eRetCode.failed
+        MDBCheckLog = basComm.eRetCode.failed
 
         Dim strPathLog As String = GetFolderLog()
         Dim strPathLogBackUp As String = GetFolderLogBackUp()
@@ -1172,7 +1171,7 @@ Public Class frmRDPSession
         Dim bolInsert As Boolean = False
 
         pRetVal = MDBConnect()
-        If pRetVal = que.eRetCode.failed Then Exit Function
+        If pRetVal = basComm.eRetCode.failed Then Exit Function
 
         ' *------------------------+
         pCreateFolder(strPathLog)
@@ -1332,7 +1331,7 @@ Public Class frmRDPSession
                             ' imported before. Any file of the same name in the month backup
                             ' folder is deleted ahead of the move below.
                             pRetVal = pChk_File(strFileFullNext)
-                            If pRetVal = que.eRetCode.failed Then
+                            If pRetVal = basComm.eRetCode.failed Then
                             Else
                                 Call pFileDelete(strFileFullNext, "")
                             End If
@@ -1474,9 +1473,9 @@ Public Class frmRDPSession
 
     End Function
 
-    Private Function MDBGetData() As que.eRetCode
+    Private Function MDBGetData() As basComm.eRetCode
 
-        MDBGetData = que.eRetCode.failed
+        MDBGetData = basComm.eRetCode.failed
 
         '----+----+----+----+----+----+----+----+
         Dim objCmd As New OleDb.OleDbCommand
@@ -1537,7 +1536,7 @@ Public Class frmRDPSession
         mbolGridReadData = True
         '----+----+----+----+----+----+----+----+
         pRetVal = MDBConnect()
-        If pRetVal = que.eRetCode.failed Then
+        If pRetVal = basComm.eRetCode.failed Then
             mbolGridEventsIni = False
             mbolGridReadData = False
             Exit Function
@@ -1691,9 +1690,9 @@ Public Class frmRDPSession
 
     End Function
 
-    Private Function MDBDeleteData() As que.eRetCode
+    Private Function MDBDeleteData() As basComm.eRetCode
 
-        MDBDeleteData = que.eRetCode.failed
+        MDBDeleteData = basComm.eRetCode.failed
 
         Dim intMonth As Integer = 12
 
@@ -1711,7 +1710,7 @@ Public Class frmRDPSession
         If intMonth > 36 Then intMonth = 36
 
         pRetVal = MDBConnect()
-        If pRetVal = que.eRetCode.failed Then Exit Function
+        If pRetVal = basComm.eRetCode.failed Then Exit Function
 
         'DateAddの月は、-12ケ月で (-1)にして考える.
         strYmdEnd = CStr(CDate(DateAdd(DateInterval.Month, -1 * intMonth, Now()).ToString("yyyy/MM") & "/01"))
@@ -1730,7 +1729,7 @@ Public Class frmRDPSession
             ' The stamp is written only after the delete succeeds. If the connect fails, the
             ' delete is retried at the next check.
             Call GetSaveYMD(mFILE_SAVE, 0, mFILE_YMD_DEL_MDB_DATA)
-            MDBDeleteData = que.eRetCode.ok
+            MDBDeleteData = basComm.eRetCode.ok
 
         Catch ex As Exception
             putLog(lstErr, "MDBDeleteData.でエラーがありました.")
@@ -1748,9 +1747,9 @@ Public Class frmRDPSession
 
     End Function
 
-    Private Function MDBCompress() As que.eRetCode
+    Private Function MDBCompress() As basComm.eRetCode
 
-        MDBCompress = que.eRetCode.failed
+        MDBCompress = basComm.eRetCode.failed
 
         Dim strPath2SoftMaster As String = GetFolderSetting()
         Dim strFile As String = pAdd_PathFileNet(strPath2SoftMaster,
@@ -1766,7 +1765,7 @@ Public Class frmRDPSession
         ' LimitSize  : 1.5GB オーバー?
         If finfMDB.Size < 1.5 * 1024 * 1024 * 1024 Then
             Call GetSaveYMD(mFILE_SAVE, 0, mFILE_YMD_COMPRESS_MDB)
-            Return que.eRetCode.ok
+            Return basComm.eRetCode.ok
         Else
             ' The size is shown in MB, so 1,610,612,736 bytes divided by 1,048,576 gives
             ' 1,536.0000.
@@ -1781,7 +1780,7 @@ Public Class frmRDPSession
             ' retried at the next check.
             pCompactDatabase40(strFile)
             Call GetSaveYMD(mFILE_SAVE, 0, mFILE_YMD_COMPRESS_MDB)
-            MDBCompress = que.eRetCode.ok
+            MDBCompress = basComm.eRetCode.ok
 
         Catch ex As Exception
             putLog(lstErr, "MDBCompress.でエラーがありました.")
@@ -1975,7 +1974,7 @@ Public Class frmRDPSession
             rYMD = CLng(pIn2Number(pIn2String(Now, False, mFORMAT_YMD_NUM, False)))
 
             pRetVal = pChk_File(strFileDelYmd)
-            If pRetVal = que.eRetCode.failed Then
+            If pRetVal = basComm.eRetCode.failed Then
                 Call GetSaveYMD(mFILE_SAVE, 0, strFileNm)
                 Exit Sub
             End If
@@ -2035,9 +2034,9 @@ Public Class frmRDPSession
     ''' Creates TMP_SERVER and T_RDP_SERVER_STAT through ADOX when they are missing. T_RDP_SERVER is
     ''' not created here, so it must already be in the database file.
     ''' </summary>
-    Private Function MDBChkTableField() As que.eRetCode
+    Private Function MDBChkTableField() As basComm.eRetCode
 
-        MDBChkTableField = que.eRetCode.failed
+        MDBChkTableField = basComm.eRetCode.failed
         '----+----+----+----+----+----+----+----+----+----+
 
         Dim strErr As String = ""
@@ -2083,9 +2082,9 @@ Public Class frmRDPSession
 
     End Function
 
-    Private Function MDBAddTMP_SERVER(objDBADO As ADODB.Connection, objCat As ADOX.Catalog) As que.eRetCode
+    Private Function MDBAddTMP_SERVER(objDBADO As ADODB.Connection, objCat As ADOX.Catalog) As basComm.eRetCode
 
-        MDBAddTMP_SERVER = que.eRetCode.failed
+        MDBAddTMP_SERVER = basComm.eRetCode.failed
 
         Dim objTable As ADOX.Table = Nothing
         Dim objKey As ADOX.Key = Nothing
@@ -2155,9 +2154,9 @@ Public Class frmRDPSession
 
     End Function
 
-    Private Function MDBAddT_RDP_SERVER_STAT(objDBADO As ADODB.Connection, objCat As ADOX.Catalog) As que.eRetCode
+    Private Function MDBAddT_RDP_SERVER_STAT(objDBADO As ADODB.Connection, objCat As ADOX.Catalog) As basComm.eRetCode
 
-        MDBAddT_RDP_SERVER_STAT = que.eRetCode.failed
+        MDBAddT_RDP_SERVER_STAT = basComm.eRetCode.failed
 
         Dim objTable As ADOX.Table = Nothing
         Dim objKey As ADOX.Key = Nothing
